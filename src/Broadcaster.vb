@@ -26,15 +26,12 @@ Public Class Broadcaster
         End Set
     End Property
 
-    ''' <summary>
-    ''' As a Short, the port can hold at most 32767.
-    ''' </summary>
-    Private _Port As Short
-    Property Port() As Short
+    Private _Port As Integer
+    Property Port() As Integer
         Get
             Return _Port
         End Get
-        Set(ByVal value As Short)
+        Set(ByVal value As Integer)
             _Port = value
         End Set
     End Property
@@ -54,7 +51,7 @@ Public Class Broadcaster
 
     Dim _Info() As Byte
 
-    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Short, ByVal Msg As String)
+    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Integer, ByVal Msg As String)
         NetIPAddress = IP_Address
         Port = PortNumber
         BroadcastMessage = Msg
@@ -63,7 +60,7 @@ Public Class Broadcaster
     ''' <summary>
     ''' Leaves BroadcastMessage unset, so assign it before calling SendMessage.
     ''' </summary>
-    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Short)
+    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Integer)
         NetIPAddress = IP_Address
         Port = PortNumber
     End Sub
@@ -89,9 +86,9 @@ Public Class Broadcaster
         Try
             myClient.SendTo(_Info, _Info.Length,
                      SocketFlags.None, groupEP)
-            RaiseEvent MessageFailed()
-        Catch e As SocketException
             RaiseEvent MessageSent()
+        Catch e As SocketException
+            RaiseEvent MessageFailed()
         End Try
         myClient.Close()
     End Sub
