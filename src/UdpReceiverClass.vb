@@ -32,13 +32,12 @@ Public Class UdpReceiverClass
         While bDone = False
 
             Dim length As Integer
-            ' 8101 bytes are allocated, but ReceiveFrom fills at most the first 200.
             Dim data((8100)) As Byte
 
-            length = udpClient.ReceiveFrom(data, 0, 200, SocketFlags.None, anyIP)
+            length = udpClient.ReceiveFrom(data, 0, data.Length, SocketFlags.None, anyIP)
 
             Try
-                sReceivedMessage = System.Text.Encoding.UTF7.GetString(data, 0, length)
+                sReceivedMessage = System.Text.Encoding.UTF8.GetString(data, 0, length)
             Catch ex As Exception
             End Try
 
