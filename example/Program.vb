@@ -11,7 +11,7 @@ Module Program
         Dim listener As New Threading.Thread(AddressOf receiver.UdpIdleReceive)
         listener.IsBackground = True
         listener.Start()
-        Threading.Thread.Sleep(200)
+        Threading.SpinWait.SpinUntil(Function() receiver.sReceivedMessage IsNot Nothing, 5000)
 
         For Each msg In args.Skip(2)
             Dim sender As New Broadcaster(args(0), Integer.Parse(args(1)), msg)
