@@ -5,8 +5,9 @@
 Module Program
 
     Sub Main(ByVal args() As String)
+        Dim port As Integer = Integer.Parse(args(1))
         Dim receiver As New UdpReceiverClass()
-        receiver.nListenPort = Integer.Parse(args(1))
+        receiver.nListenPort = port
         AddHandler receiver.DataReceived, Sub() Console.WriteLine("Received: " & receiver.sReceivedMessage)
         Dim listener As New Threading.Thread(AddressOf receiver.UdpIdleReceive)
         listener.IsBackground = True
@@ -14,7 +15,7 @@ Module Program
         Threading.SpinWait.SpinUntil(Function() receiver.sReceivedMessage IsNot Nothing, 5000)
 
         For Each msg In args.Skip(2)
-            Dim sender As New Broadcaster(args(0), Integer.Parse(args(1)), msg)
+            Dim sender As New Broadcaster(args(0), port, msg)
             AddHandler sender.MessageSent, Sub() Console.WriteLine("MessageSent")
             AddHandler sender.MessageFailed, Sub() Console.WriteLine("MessageFailed")
             sender.SendMessage()
