@@ -46,8 +46,7 @@ Public Class Broadcaster
         End Set
     End Property
 
-    Dim myClient As New Socket(AddressFamily.InterNetwork,
-                         SocketType.Dgram, ProtocolType.Udp)
+    Dim myClient As Socket
 
     Dim _Info() As Byte
 
@@ -66,31 +65,37 @@ Public Class Broadcaster
     End Sub
 
     Sub SendMessage()
-        ' Both options must be set before Bind. ReuseAddress lets this socket bind port 3520 while
-        ' a receiver already holds it.
-        myClient.SetSocketOption(SocketOptionLevel.Socket,
-           SocketOptionName.ReuseAddress, True)
-        myClient.SetSocketOption(SocketOptionLevel.Socket,
-           SocketOptionName.Broadcast, True)
-
-        Dim anyIP As New IPEndPoint(IPAddress.Any, nListenPort)
-        ' Binding fixes the datagram's source port to nListenPort.
-        myClient.Bind(anyIP)
-
-        ' The message goes out as UTF-8, so a multi-byte character adds more than one byte to the
-        ' datagram.
-        _Info = System.Text.Encoding.UTF8.GetBytes(BroadcastMessage)
-        Dim groupEP As New IPEndPoint(IPAddress.Parse(NetIPAddress), Port)
-        Dim broadcast As New System.Net.IPEndPoint(System.Net.IPAddress.Parse("255.255.255.255"), nListenPort)
-
+        ' Each call opens a socket of its own, as the one before was closed.
+        myClient = New Socket(AddressFamily.InterNetwork,
+                         SocketType.Dgram, ProtocolType.Udp)
         Try
-            myClient.SendTo(_Info, _Info.Length,
-                     SocketFlags.None, groupEP)
-            RaiseEvent MessageSent()
-        Catch e As SocketException
-            RaiseEvent MessageFailed()
+            ' Both options must be set before Bind. ReuseAddress lets this socket bind port 3520 while
+            ' a receiver already holds it.
+            myClient.SetSocketOption(SocketOptionLevel.Socket,
+               SocketOptionName.ReuseAddress, True)
+            myClient.SetSocketOption(SocketOptionLevel.Socket,
+               SocketOptionName.Broadcast, True)
+
+            Dim anyIP As New IPEndPoint(IPAddress.Any, nListenPort)
+            ' Binding fixes the datagram's source port to nListenPort.
+            myClient.Bind(anyIP)
+
+            ' The message goes out as UTF-8, so a multi-byte character adds more than one byte to the
+            ' datagram.
+            _Info = System.Text.Encoding.UTF8.GetBytes(BroadcastMessage)
+            Dim groupEP As New IPEndPoint(IPAddress.Parse(NetIPAddress), Port)
+            Dim broadcast As New System.Net.IPEndPoint(System.Net.IPAddress.Parse("255.255.255.255"), nListenPort)
+
+            Try
+                myClient.SendTo(_Info, _Info.Length,
+                         SocketFlags.None, groupEP)
+                RaiseEvent MessageSent()
+            Catch e As SocketException
+                RaiseEvent MessageFailed()
+            End Try
+        Finally
+            myClient.Close()
         End Try
-        myClient.Close()
     End Sub
 
 End Class

@@ -20,16 +20,20 @@ Public Class UdpTests
     End Function
 
     ''' <summary>
-    ''' Sends one message from local port sourcePort and returns the events it raised.
+    ''' Sends each message in turn through one Broadcaster from local port sourcePort and returns
+    ''' the events it raised.
     ''' </summary>
-    Private Shared Function Send(ByVal port As Integer, ByVal sourcePort As Integer, ByVal msg As String) As String
+    Private Shared Function Send(ByVal port As Integer, ByVal sourcePort As Integer, ByVal ParamArray msgs() As String) As String
         Dim outcome As String = ""
-        Dim sender As New Broadcaster("127.0.0.1", port, msg)
+        Dim sender As New Broadcaster("127.0.0.1", port)
         sender.nListenPort = sourcePort
-        AddHandler sender.MessageSent, Sub() outcome &= "MessageSent"
-        AddHandler sender.MessageFailed, Sub() outcome &= "MessageFailed"
-        sender.SendMessage()
-        Return outcome
+        AddHandler sender.MessageSent, Sub() outcome &= "MessageSent "
+        AddHandler sender.MessageFailed, Sub() outcome &= "MessageFailed "
+        For Each msg In msgs
+            sender.BroadcastMessage = msg
+            sender.SendMessage()
+        Next
+        Return outcome.TrimEnd()
     End Function
 
     <Fact>
@@ -39,9 +43,7 @@ Public Class UdpTests
         Dim messages() As String = {"first message, over twenty bytes",
                                     "a+b=c and 2+2=4, Ünïcödé façade naïve café",
                                     New String("x"c, 300)}
-        For Each msg In messages
-            Assert.Equal("MessageSent", Send(40001, 40002, msg))
-        Next
+        Assert.Equal("MessageSent MessageSent MessageSent", Send(40001, 40002, messages))
         Assert.True(Threading.SpinWait.SpinUntil(Function() received.Count = messages.Length, 5000))
         Assert.Equal(messages, received)
     End Sub
