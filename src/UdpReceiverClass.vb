@@ -32,7 +32,7 @@ Public Class UdpReceiverClass
         While bDone = False
 
             Dim length As Integer
-            Dim data((8100)) As Byte
+            Dim data(8100) As Byte
 
             length = udpClient.ReceiveFrom(data, 0, data.Length, SocketFlags.None, anyIP)
 
